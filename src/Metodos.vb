@@ -499,7 +499,7 @@ Class Metodos
 
         Next
         'Vertices = Seccionar os Vetores de Pontos {{1}}
-        IFC.Add(String.Format("#{0}=IFCCLOSEDSHELL(({1}));", ID, String.Join(",", ListaIFCFace)))
+        IFC.Add(String.Format("#{0}=IFCCLOSEDSHELL(({1}));", ID_Shell, String.Join(",", ListaIFCFace)))
 
         Return String.Format("#{0}", ID_Shell)
 
@@ -649,7 +649,7 @@ Class Metodos
                     ' Area is divided by 100^2, so 20000 becomes 2.00000 square metres.
                     Propriedade = String.Format("'{0}',$,IFCAREAMEASURE({1}),$", nome, Convert.ToDecimal(CDbl(valor) / 100 ^ 2).ToString("0.00000").ToString.Replace(",", "."))
                 Case Main.tiposUnidadesEnum.Comprimento
-                    Propriedade = String.Format("'{0}',$,IFCLENGTHMEASURE({1})", nome, Funcoes.convertStr(converterValorProp(nome, valor)))
+                    Propriedade = String.Format("'{0}',$,IFCLENGTHMEASURE({1}),$", nome, Funcoes.convertStr(converterValorProp(nome, valor)))
                 Case Main.tiposUnidadesEnum.Texto
                     Propriedade = String.Format("'{0}',$,IFCLABEL('{1}'),$", nome, valor)
                 Case Main.tiposUnidadesEnum.Data
