@@ -209,11 +209,9 @@ Public Class Documents
         If e.Name = "part" Then
             Dim part As New PartDocument With {.ActiveAppearance = ReadAsset(e.<appearance>.FirstOrDefault),
                 .ActiveMaterial = New Material With {.DisplayName = e.@material, .Category = e.@category, .CategoryName = e.@category},
-                .ComponentDefinition = New PartComponentDefinition}
-            If e.@thickness IsNot Nothing Then
-                part.DocumentSubType.DocumentSubTypeID = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
-                part.ComponentDefinition = New SheetMetalComponentDefinition With {.Thickness = New Parameter With {.Value = Matrix.Numbers(e.@thickness)(0)}}
-            End If
+                .ComponentDefinition = If(e.@thickness Is Nothing, New PartComponentDefinition,
+                                          New SheetMetalComponentDefinition With {.Thickness = New Parameter With {.Value = Matrix.Numbers(e.@thickness)(0)}})}
+            If e.@thickness IsNot Nothing Then part.DocumentSubType.DocumentSubTypeID = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
             part.ComponentDefinition.Document = part
             For Each b In e.<body>
                 part.ComponentDefinition.SurfaceBodies.Itens.Add(New SurfaceBody(b))
