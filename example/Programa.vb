@@ -46,7 +46,7 @@ Module Programa
         Dim exportacao As New ExportIFC_API.Main(app, montagem, config.Info, config.Propriedades, processo, config.Elementos,
                                                  config.IncluirOcorrenciaInvisivel, config.IncluirOcorrenciaReferencia, config.IncluirOcorrenciaFantasma,
                                                  config.IncluirSurface, config.IncluirMaterial, config.Fator, config.TipoConversao)
-        If exportacao.ArquivoIFC.Count = 0 Then
+        If exportacao.ArquivoIFC.Count = 0 OrElse processo.CancellationPending Then
             Console.WriteLine("Nothing was written: the assembly has no occurrences, or the export was cancelled.")
             Return
         End If
