@@ -225,8 +225,9 @@ proximo:
             occ.Transformation.GetCoordinateSystem(punto, vecx, vecy, vecz)
 
             ' With a named user coordinate system, the occurrence matrix is transformed by that
-            ' system's matrix, and origin and axes are then read from the combined matrix.
-            If C_InfoExportIFC.UCSName IsNot "" Then
+            ' system's matrix, and origin and axes are then read from the combined matrix. A name
+            ' left Nothing counts as "", as no system.
+            If C_InfoExportIFC.UCSName <> "" Then
                 Dim asm As Inventor.AssemblyDocument = ThisApplication.ActiveDocument
 
                 Dim oOccurrence As Inventor.ComponentOccurrence = occ
