@@ -126,11 +126,16 @@ Module Funcoes
 
         For Each c As Char In input
             ' Quotes and non-ASCII characters become \X\ followed by hex: an apostrophe gives
-            ' "\X\27" and "é" gives "\X\E9". Codes above 255 get more than two digits.
+            ' "\X\27" and "é" gives "\X\E9". Codes above 255 take four digits between \X2\ and
+            ' \X0\: "–" gives "\X2\2013\X0\".
             If specialChars.Contains(c) OrElse AscW(c) > 127 Then ' só convert se for especial (* substitua o que quiser em '...')
                 Dim i As Integer = AscW(c)
                 Dim hexCode As String = i.ToString("X2") ' hex é a conversão final
-                outputBuilder.Append("\X\" + hexCode)
+                If i > 255 Then
+                    outputBuilder.Append("\X2\" + i.ToString("X4") + "\X0\")
+                Else
+                    outputBuilder.Append("\X\" + hexCode)
+                End If
             Else
                 outputBuilder.Append(c)
             End If
