@@ -18,7 +18,7 @@ Class ModuloFaces
         ' Inventor collections are 1-based, so this is the first top-level occurrence only.
         oComponent = oPartDoc.ComponentDefinition.Occurrences.Item(1)
 
-        If oComponent.Definition.Type = Inventor.ObjectTypeEnum.kAssemblyComponentDefinitionObject Then
+        If oComponent.DefinitionDocumentType = Inventor.DocumentTypeEnum.kAssemblyDocumentObject Then
 
             oDefinition = oComponent.Definition
 
@@ -47,7 +47,9 @@ Class ModuloFaces
         oDefinition = oComponent.Definition
 
         For Each oOccurrence As Inventor.ComponentOccurrence In oDefinition.Occurrences
-            If oOccurrence.Definition.Type = Inventor.ObjectTypeEnum.kAssemblyComponentDefinitionObject Then
+            ' Weldments are assembly documents too, and their definitions are not of the plain
+            ' assembly type.
+            If oOccurrence.DefinitionDocumentType = Inventor.DocumentTypeEnum.kAssemblyDocumentObject Then
                 '// recursively call the routine upon sub assemblies.
                 For Each oProxy As Inventor.FaceProxy In GetProxies(oOccurrence)
                     If Not oProxy Is Nothing Then

@@ -26,7 +26,7 @@ Public Class ModeloTests
 
     <Fact>
     Sub ColetaProxiesDasFacesDaSubmontagem()
-        Dim app = Abrir(Montagem(SubMontagem("Sub:1", "origin=""10 0 0""", Peca("Plate:2", "origin=""5 0 0"""), SubMontagem("Inner:1", "origin=""0 3 0""", Peca("Plate:3"))), Peca("Plate:1")))
+        Dim app = Abrir(Montagem(SubMontagem("Sub:1", "origin=""10 0 0""", Peca("Plate:2", "origin=""5 0 0"""), SubMontagem("Inner:1", "origin=""0 3 0""", Peca("Plate:3"))).Replace("assembly", "weldment"), Peca("Plate:1")))
         Dim cantos = New ModuloFaces(app).oProxCol.Cast(Of Inventor.FaceProxy).Select(Function(f) String.Join(";", f.Vertices.Cast(Of Inventor.Vertex).Select(Function(v) $"{v.Point.X} {v.Point.Y}")))
         Assert.Equal({"15 0;16 0;16 1;15 1", "10 3;11 3;11 4;10 4"}, cantos)
         Assert.Null(New ModuloFaces(Abrir(Montagem(Peca("Plate:1")))).oProxCol)

@@ -11,6 +11,7 @@ End Enum
 Public Enum ObjectTypeEnum
     kAssemblyComponentDefinitionObject = 1
     kVirtualComponentDefinitionObject = 2
+    kWeldmentComponentDefinitionObject = 3
 End Enum
 
 Public Enum BOMStructureEnum
@@ -250,7 +251,8 @@ Public Class Documents
             If TypeOf doc Is PartDocument Then
                 occ.Definition = CType(doc, PartDocument).ComponentDefinition
             Else
-                occ.Definition = New AssemblyComponentDefinition With {.Document = doc, .Occurrences = ReadOccurrences(d, occ)}
+                occ.Definition = New AssemblyComponentDefinition With {.Document = doc, .Occurrences = ReadOccurrences(d, occ),
+                    .Type = If(d.Name = "weldment", ObjectTypeEnum.kWeldmentComponentDefinitionObject, ObjectTypeEnum.kAssemblyComponentDefinitionObject)}
             End If
             occs.Itens.Add(occ)
         Next
