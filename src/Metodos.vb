@@ -628,9 +628,10 @@ Class Metodos
 
     Private Function LeituraPropriedadesModelo(ClasseProp As PropriedadeArquivos.ClassePropriedadeArquivos) As String
         Dim Propriedade As String = Nothing
+        Dim nome As String = Nothing
 
         Try
-            Dim nome As String = ConvertHexToChars(ClasseProp.PropriedadeDefaut)
+            nome = ConvertHexToChars(ClasseProp.PropriedadeDefaut)
             Dim valor As String = ConvertHexToChars(ClasseProp.Valor)
 
             ' A renamed property keeps its value but is written under PropriedadeAlterada.
@@ -658,10 +659,11 @@ Class Metodos
                     Propriedade = String.Format("'{0}',$,IFCLABEL('{1}'),$", nome, valor)
             End Select
         Catch ex As Exception
+            ' A value that fails decoding or conversion, such as a non-numeric value under Massa,
+            ' is written without a value.
+            Propriedade = String.Format("'{0}',$,$,$", nome)
         End Try
 
-        ' Any decoding or conversion failure, such as a non-numeric value under Massa, ends here
-        ' with Nothing.
         Return Propriedade
 
     End Function
