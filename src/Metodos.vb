@@ -128,9 +128,10 @@ Class Metodos
         ListaUnit.Add("*,.VOLUMEUNIT.,$,.CUBIC_METRE.")
         ListaUnit.Add("*,.MASSUNIT.,.KILO.,.GRAM.")
 
-        ' ID starts at 99, so IFCPROJECT is #100. Owner history then takes #101, person #102 and
-        ' organization #103. The context takes #104, its axis #105 and point #106, the unit
-        ' assignment #107, and the four units #108 to #111.
+        ' ID starts at 99, so IFCPROJECT is #100. Owner history then takes #101, person #102,
+        ' organization #103, person and organization #104 and application #105. The context takes
+        ' #106, its axis #107 and point #108, the unit assignment #109, and the four units #110 to
+        ' #113.
         ID += 1
         Me.IDProject = String.Format("#{0}", ID)
         IFC.Add(String.Format("#{0}=IFCPROJECT('{1}',{2},{3},{4},$,$,$,({5}),{6});", _
@@ -142,8 +143,27 @@ Class Metodos
         ID += 1
         Dim ID_Owner As Integer = ID
         IDOwnerHistory = String.Format("#{0}", ID_Owner)
-        IFC.Add(String.Format("#{0}=IFCOWNERHISTORY({1},{2},$,.ADDED.,$,$,$,$);", ID, ifcperson(), ifcorganization))
+        ' The owning user is the person with the organization, which also develops the owning
+        ' application. The creation date is in seconds since 1970.
+        Dim ID_Person As String = ifcperson()
+        Dim ID_Organization As String = ifcorganization()
+        IFC.Add(String.Format("#{0}=IFCOWNERHISTORY({1},{2},$,.ADDED.,$,$,$,{3});", ID_Owner, ifcpersonandorganization(ID_Person, ID_Organization),
+                              ifcapplication(ID_Organization), DateTimeOffset.UtcNow.ToUnixTimeSeconds))
         Return String.Format("#{0}", ID_Owner)
+    End Function
+
+    Function ifcpersonandorganization(IDPerson As String, IDOrganization As String) As String
+        ID += 1
+        Dim ID_PersonAndOrganization As Integer = ID
+        IFC.Add(String.Format("#{0}=IFCPERSONANDORGANIZATION({1},{2},$);", ID_PersonAndOrganization, IDPerson, IDOrganization))
+        Return String.Format("#{0}", ID_PersonAndOrganization)
+    End Function
+
+    Function ifcapplication(IDOrganization As String) As String
+        ID += 1
+        Dim ID_Application As Integer = ID
+        IFC.Add(String.Format("#{0}=IFCAPPLICATION({1},{2},'Export IFC','Export IFC');", ID_Application, IDOrganization, ReadString(InfoIFC.VersaoApp)))
+        Return String.Format("#{0}", ID_Application)
     End Function
 
     Function ifcgeometricrepresentationcontext(cartesiansPts As String(), direction1 As String(), direction2 As String()) As String
