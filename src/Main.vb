@@ -324,7 +324,7 @@ proximo:
             End If
 
             material = New InfoModelo3d.MaterialModelo3D With {
-                    .NomeAparencia = oOcc.ActiveMaterial.DisplayName,
+                    .NomeAparencia = oOcc.ActiveAppearance.DisplayName,
                     .NomeCategoria = tipoMaterial,
                     .NomeMaterial = oOcc.ActiveMaterial.DisplayName,
                     .Espessura = valorEspessura

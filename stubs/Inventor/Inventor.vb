@@ -208,8 +208,10 @@ Public Class Documents
         Dim doc As Document = Nothing
         If Known.TryGetValue(e.@file, doc) Then Return doc
         If e.Name = "part" Then
-            Dim part As New PartDocument With {.ActiveAppearance = ReadAsset(e.<appearance>.FirstOrDefault),
-                .ActiveMaterial = New Material With {.DisplayName = e.@material, .Category = e.@category, .CategoryName = e.@category},
+            ' Without an appearance of its own a part shows its material's, named after the material,
+            ' with no colour; without a material it has none that can be read.
+            Dim part As New PartDocument With {.ActiveAppearance = If(ReadAsset(e.<appearance>.FirstOrDefault), New Asset With {.DisplayName = e.@material}),
+                .ActiveMaterial = If(e.@material Is Nothing, Nothing, New Material With {.DisplayName = e.@material, .Category = e.@category, .CategoryName = e.@category}),
                 .ComponentDefinition = If(e.@thickness Is Nothing, New PartComponentDefinition,
                                           New SheetMetalComponentDefinition With {.Thickness = New Parameter With {.Value = Matrix.Numbers(e.@thickness)(0)}})}
             If e.@thickness IsNot Nothing Then part.DocumentSubType.DocumentSubTypeID = "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}"
