@@ -384,9 +384,9 @@ Class Metodos
 
         If ClassePropriedade IsNot Nothing Then ifcRelDefinesByProperties(ID_Proxy, ClassePropriedade.Index)
 
-        ' Material links are written only when IncluirMaterial is set. ifcsurfacestyle follows the
-        ' same flag for the style name.
-        If IncluirMaterial Then ifcRelAssociatesMaterial(ID_Proxy, Ocorrencia)
+        ' Material links are written only when IncluirMaterial is set and the part's material could
+        ' be read. ifcsurfacestyle follows the same flag for the style name.
+        If IncluirMaterial AndAlso Ocorrencia.InfoMaterial IsNot Nothing Then ifcRelAssociatesMaterial(ID_Proxy, Ocorrencia)
 
         Return String.Format("#{0}", ID_Proxy)
 
