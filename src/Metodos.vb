@@ -287,7 +287,7 @@ Class Metodos
     Function ifcperson() As String
         ID += 1
         Dim ID_Person As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCPERSON($,'{1}','$',$,$,$,$,$);", ID, InfoIFC.Autor))
+        IFC.Add(String.Format("#{0}=IFCPERSON($,{1},'$',$,$,$,$,$);", ID, ReadString(InfoIFC.Autor)))
         Return String.Format("#{0}", ID_Person)
     End Function
 
@@ -586,7 +586,7 @@ Class Metodos
         Dim ID_IFCSurface As Integer = ID
         Dim NomeCor As String = ""
         If IncluirMaterial Then NomeCor = InfoCor.NomeCor
-        IFC.Add(String.Format("#{0}=IFCSURFACESTYLE('{1}',.BOTH.,({2}));", ID_IFCSurface, NomeCor, ifcsurfacestylerendering(InfoCor)))
+        IFC.Add(String.Format("#{0}=IFCSURFACESTYLE({1},.BOTH.,({2}));", ID_IFCSurface, ReadString(NomeCor), ifcsurfacestylerendering(InfoCor)))
         Return String.Format("#{0}", ID_IFCSurface)
     End Function
 
@@ -603,7 +603,7 @@ Class Metodos
     Function ifccolourrgb(InfoCor As InfoModelo3d.CorObjeto) As String
         ID += 1
         Dim ID_IFCColour As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCCOLOURRGB('{1}',{2},{3},{4});", ID_IFCColour, InfoCor.NomeCor, InfoCor.R, InfoCor.G, InfoCor.B))
+        IFC.Add(String.Format("#{0}=IFCCOLOURRGB({1},{2},{3},{4});", ID_IFCColour, ReadString(InfoCor.NomeCor), InfoCor.R, InfoCor.G, InfoCor.B))
         Return String.Format("#{0}", ID_IFCColour)
     End Function
 #End Region
@@ -628,7 +628,7 @@ Class Metodos
         Dim ID_PropertySet As Integer = ID
         ' The IFCPROPERTYSINGLEVALUE entities get IDs after the set's own ID. Every set is named
         ' Main.NomeAbaPropriedades.
-        IFC.Add(String.Format("#{0}=IFCPROPERTYSET('{1}',{2},'{3}',$,({4}));", ID_PropertySet, rndString, IDOwnerHistory, Main.NomeAbaPropriedades, String.Join(",", New List(Of String) From {ifcPropertySingleValue(Propriedades)})))
+        IFC.Add(String.Format("#{0}=IFCPROPERTYSET('{1}',{2},{3},$,({4}));", ID_PropertySet, rndString, IDOwnerHistory, ReadString(Main.NomeAbaPropriedades), String.Join(",", New List(Of String) From {ifcPropertySingleValue(Propriedades)})))
 
         Return String.Format("#{0}", ID_PropertySet)
     End Function
@@ -698,15 +698,15 @@ Class Metodos
     Private Function ifcMaterialLayerSet(ClasseDoc As InfoModelo3d.ClasseOcorrencia) As String
         ID += 1
         Dim ID_MatLayerSet As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCMATERIALLAYERSET(({1}),'{2}');", ID_MatLayerSet, ifcMaterialLayer(ClasseDoc), ClasseDoc.InfoMaterial.NomeMaterial))
+        IFC.Add(String.Format("#{0}=IFCMATERIALLAYERSET(({1}),{2});", ID_MatLayerSet, ifcMaterialLayer(ClasseDoc), ReadString(ClasseDoc.InfoMaterial.NomeMaterial)))
         Return String.Format("#{0}", ID_MatLayerSet)
     End Function
 
     Private Function ifcMaterialLayer(ClasseDoc As InfoModelo3d.ClasseOcorrencia)
         ID += 1
         Dim ID_MatLayer As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCMATERIALLAYER({1},{2},$,'{3}','{4}','{5}',$);",
-                    ID_MatLayer, ifcMaterial(ClasseDoc), ClasseDoc.InfoMaterial.Espessura, ClasseDoc.InfoMaterial.NomeMaterial, ClasseDoc.InfoMaterial.NomeAparencia, ClasseDoc.InfoMaterial.NomeCategoria))
+        IFC.Add(String.Format("#{0}=IFCMATERIALLAYER({1},{2},$,{3},{4},{5},$);",
+                    ID_MatLayer, ifcMaterial(ClasseDoc), ClasseDoc.InfoMaterial.Espessura, ReadString(ClasseDoc.InfoMaterial.NomeMaterial), ReadString(ClasseDoc.InfoMaterial.NomeAparencia), ReadString(ClasseDoc.InfoMaterial.NomeCategoria)))
         Return String.Format("#{0}", ID_MatLayer)
     End Function
 
@@ -716,7 +716,7 @@ Class Metodos
 
         ID += 1
         Dim ID_Material As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCMATERIAL('{1}');", ID_Material, Descricao))
+        IFC.Add(String.Format("#{0}=IFCMATERIAL({1});", ID_Material, ReadString(Descricao)))
         Return String.Format("#{0}", ID_Material)
     End Function
 
@@ -731,7 +731,8 @@ Class Metodos
         ' FILE_NAME records Now at export time.
         IFC.Insert(1, "HEADER;")
         IFC.Insert(2, String.Format("FILE_DESCRIPTION(('Schema file: {0}'),'2;1');", GetDescription(InfoIFC.FormatoIFC)))
-        IFC.Insert(3, String.Format("FILE_NAME('{0}', '{1}', ('{2}'), ('buildingSMART International'), 'Export IFC - {3}', 'galriVo Tecnologia', '{4}');", InfoIFC.NomeArquivo, Now, InfoIFC.Autor, InfoIFC.VersaoApp, InfoIFC.Autor))
+        IFC.Insert(3, String.Format("FILE_NAME({0}, '{1}', ({2}), ('buildingSMART International'), {3}, 'galriVo Tecnologia', {4});", ReadString(InfoIFC.NomeArquivo), Now, ReadString(InfoIFC.Autor),
+                                  ReadString("Export IFC - " & InfoIFC.VersaoApp), ReadString(InfoIFC.Autor)))
         ' FILE_SCHEMA uses the enum description with spaces removed, while FILE_DESCRIPTION keeps
         ' the spaces.
         IFC.Insert(4, String.Format("FILE_SCHEMA(('{0}'));", GetDescription(InfoIFC.FormatoIFC).Replace(" ", "")))
