@@ -698,15 +698,23 @@ Class Metodos
     Private Function ifcMaterialLayerSet(ClasseDoc As InfoModelo3d.ClasseOcorrencia) As String
         ID += 1
         Dim ID_MatLayerSet As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCMATERIALLAYERSET(({1}),{2});", ID_MatLayerSet, ifcMaterialLayer(ClasseDoc), ReadString(ClasseDoc.InfoMaterial.NomeMaterial)))
+        ' IFC4 adds a Description to the set and to the material, IFC2X3 has neither.
+        Dim Descricao As String = If(InfoIFC.FormatoIFC = IFCFormtTypeEnum.ifc4, ",$", "")
+        IFC.Add(String.Format("#{0}=IFCMATERIALLAYERSET(({1}),{2}{3});", ID_MatLayerSet, ifcMaterialLayer(ClasseDoc), ReadString(ClasseDoc.InfoMaterial.NomeMaterial), Descricao))
         Return String.Format("#{0}", ID_MatLayerSet)
     End Function
 
     Private Function ifcMaterialLayer(ClasseDoc As InfoModelo3d.ClasseOcorrencia)
         ID += 1
         Dim ID_MatLayer As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCMATERIALLAYER({1},{2},$,{3},{4},{5},$);",
+        Select Case InfoIFC.FormatoIFC
+            Case IFCFormtTypeEnum.ifc2x3
+                ' An IFC2X3 layer holds only its material, thickness and ventilation.
+                IFC.Add(String.Format("#{0}=IFCMATERIALLAYER({1},{2},$);", ID_MatLayer, ifcMaterial(ClasseDoc), ClasseDoc.InfoMaterial.Espessura))
+            Case IFCFormtTypeEnum.ifc4
+                IFC.Add(String.Format("#{0}=IFCMATERIALLAYER({1},{2},$,{3},{4},{5},$);",
                     ID_MatLayer, ifcMaterial(ClasseDoc), ClasseDoc.InfoMaterial.Espessura, ReadString(ClasseDoc.InfoMaterial.NomeMaterial), ReadString(ClasseDoc.InfoMaterial.NomeAparencia), ReadString(ClasseDoc.InfoMaterial.NomeCategoria)))
+        End Select
         Return String.Format("#{0}", ID_MatLayer)
     End Function
 
@@ -716,7 +724,7 @@ Class Metodos
 
         ID += 1
         Dim ID_Material As Integer = ID
-        IFC.Add(String.Format("#{0}=IFCMATERIAL({1});", ID_Material, ReadString(Descricao)))
+        IFC.Add(String.Format("#{0}=IFCMATERIAL({1}{2});", ID_Material, ReadString(Descricao), If(InfoIFC.FormatoIFC = IFCFormtTypeEnum.ifc4, ",$,$", "")))
         Return String.Format("#{0}", ID_Material)
     End Function
 
