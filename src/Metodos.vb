@@ -612,8 +612,9 @@ Class Metodos
 
 #Region "Dynamics"
     Private Sub ifcrelcontainedinspatialstructure(ListaProxys As List(Of String), IDConteudo As String)
-        IFC.Add(String.Format("#{0}=IFCRELCONTAINEDINSPATIALSTRUCTURE('{1}',$,'Physical model',$,({2}),{3});",
-                              ID + 1, rndString, String.Join(",", ListaProxy), IDConteudo))
+        ' IFC2X3 requires the owner history here as on every other rooted entity.
+        IFC.Add(String.Format("#{0}=IFCRELCONTAINEDINSPATIALSTRUCTURE('{1}',{4},'Physical model',$,({2}),{3});",
+                              ID + 1, rndString, String.Join(",", ListaProxy), IDConteudo, IDOwnerHistory))
     End Sub
 
     Private Sub ifcRelDefinesByProperties(idProxy As String, idProp As String)
