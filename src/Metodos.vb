@@ -700,8 +700,8 @@ Class Metodos
         ID += 1
         Dim ID_MatLayerSet As Integer = ID
         ' IFC4 adds a Description to the set and to the material, IFC2X3 has neither.
-        Dim Complemento As String = If(InfoIFC.FormatoIFC = IFCFormtTypeEnum.ifc4, ",$", "")
-        IFC.Add(String.Format("#{0}=IFCMATERIALLAYERSET(({1}),{2}{3});", ID_MatLayerSet, ifcMaterialLayer(ClasseDoc), ReadString(ClasseDoc.InfoMaterial.NomeMaterial), Complemento))
+        IFC.Add(String.Format("#{0}=IFCMATERIALLAYERSET(({1}),{2}{3});", ID_MatLayerSet, ifcMaterialLayer(ClasseDoc), ReadString(ClasseDoc.InfoMaterial.NomeMaterial),
+                              If(InfoIFC.FormatoIFC = IFCFormtTypeEnum.ifc4, ",$", "")))
         Return String.Format("#{0}", ID_MatLayerSet)
     End Function
 
