@@ -425,20 +425,16 @@ proximo:
     End Function
 
     Private Function OccurrenceModel3D(ByVal Occurrence As Inventor.ComponentOccurrence) As InfoModelo3d.ClasseModelo3D
-        ' Fator is passed as the facet tolerance. A smaller value gives a finer mesh with more
-        ' coordinates.
-        Dim FatorMilim As Double = Fator
+        Dim ListaCoordenadas As New List(Of Double)
+        Dim ListaIndices As New List(Of Integer)
 
-        Dim lstListaCoord3 As New List(Of Double)
-        Dim dblListaIndices3 As New List(Of Integer)
-
-        Dim LongCoordenadas As Long
-        Dim LongIndices As Long
+        Dim VertexCount As Long
+        Dim FacetCount As Long
+        Dim VertexCoordinates() As Double = New Double() {}
         Dim NormalVectors() As Double = New Double() {}
-        Dim TextureCoords() As Double = New Double() {}
-        Dim Indices() As Integer = New Integer() {}
-        Dim VertexIndices() As Double = New Double() {}
-        Dim vez As Integer = 0
+        Dim VertexIndices() As Integer = New Integer() {}
+        Dim TextureCoordinates() As Double = New Double() {}
+        Dim Deslocamento As Integer = 0
 
         If IncluirSurface Then
             ' Work surfaces are read only for non-assembly definitions.
@@ -453,30 +449,32 @@ proximo:
                     End If
                     For Each oSurfaceBody As Inventor.SurfaceBody In oWorkSurface.SurfaceBodies
                         If oSurfaceBody.Visible = True Then
-                            ' Calculate the facets for the current surface body.
-                            oSurfaceBody.CalculateFacetsAndTextureMap(FatorMilim,
-                                                                      LongCoordenadas, LongIndices,
+                            ' Calculate the facets for the current surface body. Fator is passed as
+                            ' the facet tolerance: a smaller value gives a finer mesh with more
+                            ' coordinates.
+                            oSurfaceBody.CalculateFacetsAndTextureMap(Fator,
+                                                                      VertexCount, FacetCount,
+                                                                      VertexCoordinates,
                                                                       NormalVectors,
-                                                                      TextureCoords,
-                                                                      Indices,
-                                                                      VertexIndices)
-                            ' The guard also keeps Indices.Max from running on an empty array,
-                            ' which would throw.
-                            If LongIndices > 0 Then
-                                For Each coord In NormalVectors
+                                                                      VertexIndices,
+                                                                      TextureCoordinates)
+                            ' The guard also keeps VertexIndices.Max from running on an empty
+                            ' array, which would throw.
+                            If FacetCount > 0 Then
+                                For Each coord In VertexCoordinates
                                     ' Coordinates are rounded to four decimals before they are
                                     ' stored.
-                                    lstListaCoord3.Add(Math.Round(coord, 4))
+                                    ListaCoordenadas.Add(Math.Round(coord, 4))
                                 Next
 
-                                For Each valor In Indices
-                                    dblListaIndices3.Add(valor + vez)
+                                For Each valor In VertexIndices
+                                    ListaIndices.Add(valor + Deslocamento)
                                 Next
 
                                 ' Inventor vertex indices start at 1, so the largest index of a
                                 ' body equals its vertex count. Offsetting by it stacks bodies
                                 ' into one list: body A uses 1..8, so index 1 of body B becomes 9.
-                                vez += Indices.Max
+                                Deslocamento += VertexIndices.Max
                             End If
                         End If
                     Next
@@ -493,24 +491,24 @@ proximo:
 
             If oSurfaceBody.Visible = True Then
                 ' Calculate the facets for the current surface body.
-                oSurfaceBody.CalculateFacetsAndTextureMap(FatorMilim,
-                                                          LongCoordenadas, LongIndices,
+                oSurfaceBody.CalculateFacetsAndTextureMap(Fator,
+                                                          VertexCount, FacetCount,
+                                                          VertexCoordinates,
                                                           NormalVectors,
-                                                          TextureCoords,
-                                                          Indices,
-                                                          VertexIndices)
+                                                          VertexIndices,
+                                                          TextureCoordinates)
 
 
-                If LongIndices > 0 Then
-                    For Each coord In NormalVectors
-                        lstListaCoord3.Add(Math.Round(coord, 4))
+                If FacetCount > 0 Then
+                    For Each coord In VertexCoordinates
+                        ListaCoordenadas.Add(Math.Round(coord, 4))
                     Next
 
-                    For Each valor In Indices
-                        dblListaIndices3.Add(valor + vez)
+                    For Each valor In VertexIndices
+                        ListaIndices.Add(valor + Deslocamento)
                     Next
 
-                    vez += Indices.Max
+                    Deslocamento += VertexIndices.Max
                 End If
 
             End If
@@ -522,8 +520,8 @@ proximo:
                 .UnicID = ReadFullfileName(Occurrence.Definition.Document),
                 .FullFileName = ReadFullfileName(Occurrence.Definition.Document),
                 .DisplayName = Occurrence._DisplayName,
-                .Coordenadas = lstListaCoord3.ToList,
-                .Indices = dblListaIndices3.ToList,
+                .Coordenadas = ListaCoordenadas,
+                .Indices = ListaIndices,
                 .CorModelo = GetColorModel(Occurrence)
                 }
 
@@ -536,21 +534,18 @@ proximo:
     ''' without an occurrence link.
     ''' </summary>
     Private Function GetClasseModelo3D(ByVal Modelo3D As Inventor.PartDocument) As InfoModelo3d.ClasseModelo3D
-        Dim FatorMilim As Double = Fator
+        Dim ListaCoordenadas As New List(Of Double)
+        Dim ListaIndices As New List(Of Integer)
 
-        Dim lstListaCoord3 As New List(Of Double)
-        Dim dblListaIndices3 As New List(Of Integer)
-
-        Dim LongCoordenadas As Long
-        Dim LongIndices As Long
+        Dim VertexCount As Long
+        Dim FacetCount As Long
+        Dim VertexCoordinates() As Double = New Double() {}
         Dim NormalVectors() As Double = New Double() {}
-        Dim TextureCoords() As Double = New Double() {}
-        Dim Indices() As Integer = New Integer() {}
-        Dim VertexIndices() As Double = New Double() {}
-        ' vez carries the running index offset across work surfaces and solid bodies, so the order
-        ' of the two loops must match the order of the coordinates.
-        Dim vez As Integer = 0
-        Dim ColSurfaceBody As New List(Of Inventor.SurfaceBodies)
+        Dim VertexIndices() As Integer = New Integer() {}
+        Dim TextureCoordinates() As Double = New Double() {}
+        ' Deslocamento carries the running index offset across work surfaces and solid bodies, so the
+        ' order of the two loops must match the order of the coordinates.
+        Dim Deslocamento As Integer = 0
 
         If IncluirSurface Then
 
@@ -563,22 +558,22 @@ proximo:
                 For Each oSurfaceBody As Inventor.SurfaceBody In oWorkSurface.SurfaceBodies
                     If oSurfaceBody.Visible = True Then
                         ' Calculate the facets for the current surface body.
-                        oSurfaceBody.CalculateFacetsAndTextureMap(FatorMilim,
-                                                                  LongCoordenadas, LongIndices,
+                        oSurfaceBody.CalculateFacetsAndTextureMap(Fator,
+                                                                  VertexCount, FacetCount,
+                                                                  VertexCoordinates,
                                                                   NormalVectors,
-                                                                  TextureCoords,
-                                                                  Indices,
-                                                                  VertexIndices)
-                        If LongIndices > 0 Then
-                            For Each coord In NormalVectors
-                                lstListaCoord3.Add(Math.Round(coord, 4))
+                                                                  VertexIndices,
+                                                                  TextureCoordinates)
+                        If FacetCount > 0 Then
+                            For Each coord In VertexCoordinates
+                                ListaCoordenadas.Add(Math.Round(coord, 4))
                             Next
 
-                            For Each valor In Indices
-                                dblListaIndices3.Add(valor + vez)
+                            For Each valor In VertexIndices
+                                ListaIndices.Add(valor + Deslocamento)
                             Next
 
-                            vez += Indices.Max
+                            Deslocamento += VertexIndices.Max
                         End If
                     End If
                 Next
@@ -595,23 +590,23 @@ proximo:
 
             If oSurfaceBody.Visible = True Then
                 ' Calculate the facets for the current surface body.
-                oSurfaceBody.CalculateFacetsAndTextureMap(FatorMilim,
-                                                          LongCoordenadas, LongIndices,
+                oSurfaceBody.CalculateFacetsAndTextureMap(Fator,
+                                                          VertexCount, FacetCount,
+                                                          VertexCoordinates,
                                                           NormalVectors,
-                                                          TextureCoords,
-                                                          Indices,
-                                                          VertexIndices)
+                                                          VertexIndices,
+                                                          TextureCoordinates)
 
-                If LongIndices > 0 Then
-                    For Each coord In NormalVectors
-                        lstListaCoord3.Add(Math.Round(coord, 4))
+                If FacetCount > 0 Then
+                    For Each coord In VertexCoordinates
+                        ListaCoordenadas.Add(Math.Round(coord, 4))
                     Next
 
-                    For Each valor In Indices
-                        dblListaIndices3.Add(valor + vez)
+                    For Each valor In VertexIndices
+                        ListaIndices.Add(valor + Deslocamento)
                     Next
 
-                    vez += Indices.Max
+                    Deslocamento += VertexIndices.Max
                 End If
             End If
         Next
@@ -621,8 +616,8 @@ proximo:
             .UnicID = ReadFullfileName(Modelo3D),
             .FullFileName = ReadFullfileName(Modelo3D),
             .DisplayName = Modelo3D.DisplayName,
-            .Coordenadas = lstListaCoord3.ToList,
-            .Indices = dblListaIndices3.ToList}
+            .Coordenadas = ListaCoordenadas,
+            .Indices = ListaIndices}
         Return model3D
 
     End Function
