@@ -279,7 +279,6 @@ Class Metodos
             lstUnidades.Add(String.Format("#{0}", ID_ifcUnit))
             IFC.Add(String.Format("#{0}=IFCSIUNIT({1});", ID_ifcUnit, GrupoUnit))
         Next
-        lstUnidades = lstUnidades.ToList
         Return lstUnidades
 
     End Function
@@ -320,7 +319,6 @@ Class Metodos
         If IsNothing(cartesianPts) Then Return "$"
         ID += 1
         Dim ID_ifcCartesian As Integer = ID
-        Dim t As String = cartesianPts(0).Replace(",", ".")
         IFC.Add(String.Format("#{0}=IFCCARTESIANPOINT(({1},{2},{3}));", ID, cartesianPts(0).Replace(",", "."), cartesianPts(1).Replace(",", "."), cartesianPts(2).Replace(",", ".")))
         Return String.Format("#{0}", ID_ifcCartesian)
     End Function
@@ -351,25 +349,25 @@ Class Metodos
 
         ' The occurrence's VetorZ becomes the placement Axis and its VetorX the RefDirection, both
         ' at six decimals. The origin uses four decimals.
-        Dim Xx As String = Format(Ocorrencia.Origem.VetorZ(0), "0.000000").Replace(",", ".")
-        Dim Xy As String = Format(Ocorrencia.Origem.VetorZ(1), "0.000000").Replace(",", ".")
-        Dim Xz As String = Format(Ocorrencia.Origem.VetorZ(2), "0.000000").Replace(",", ".")
-        Dim Yx As String = Format(Ocorrencia.Origem.VetorX(0), "0.000000").Replace(",", ".")
-        Dim Yy As String = Format(Ocorrencia.Origem.VetorX(1), "0.000000").Replace(",", ".")
-        Dim Yz As String = Format(Ocorrencia.Origem.VetorX(2), "0.000000").Replace(",", ".")
+        Dim Zx As String = Format(Ocorrencia.Origem.VetorZ(0), "0.000000").Replace(",", ".")
+        Dim Zy As String = Format(Ocorrencia.Origem.VetorZ(1), "0.000000").Replace(",", ".")
+        Dim Zz As String = Format(Ocorrencia.Origem.VetorZ(2), "0.000000").Replace(",", ".")
+        Dim Xx As String = Format(Ocorrencia.Origem.VetorX(0), "0.000000").Replace(",", ".")
+        Dim Xy As String = Format(Ocorrencia.Origem.VetorX(1), "0.000000").Replace(",", ".")
+        Dim Xz As String = Format(Ocorrencia.Origem.VetorX(2), "0.000000").Replace(",", ".")
 
         Dim Ox As String = Format(Ocorrencia.Origem.X, "0.0000").Replace(",", ".")
         Dim Oy As String = Format(Ocorrencia.Origem.Y, "0.0000").Replace(",", ".")
         Dim Oz As String = Format(Ocorrencia.Origem.Z, "0.0000").Replace(",", ".")
         Dim CampoOrigem() As String = {Ox, Oy, Oz}
-        Dim CampoEixoX() As String = {Xx, Xy, Xz}
-        Dim CampoVetorY() As String = {Yx, Yy, Yz}
+        Dim CampoEixoZ() As String = {Zx, Zy, Zz}
+        Dim CampoVetorX() As String = {Xx, Xy, Xz}
 
         ' The placement is relative to the site placement, so a site translation or rotation moves
         ' every part with it.
         IFC.Add(String.Format("#{0}={1}('{2}',{3},{4},{5},$,{6},{7},$,$);", ID, TipoElemento.ToUpper, rndString, IDOwnerHistory,
                               GetNameDisplay(Ocorrencia, "Name"), GetNameDisplay(Ocorrencia, "DisplayName"),
-                              ifclocalplaceament(CampoOrigem, CampoEixoX, CampoVetorY, "ifcbuldingelementproxy", IDLocalPlaceament),
+                              ifclocalplaceament(CampoOrigem, CampoEixoZ, CampoVetorX, "ifcbuldingelementproxy", IDLocalPlaceament),
                               ifcproductdefinitionshape(Ocorrencia)))
 
         Dim ID_ProxyPropriedades As String = Nothing
@@ -515,7 +513,7 @@ Class Metodos
             ' Each triangle adds a face, a bound, a loop and three new cartesian points, and
             ' shared vertices are repeated per use. So 12 triangles add 72 entities, plus the
             ' shell and the B-rep.
-            ListaIFCFace.Add(String.Format("{0}", Me.ifcface(ListaIFC)))
+            ListaIFCFace.Add(Me.ifcface(ListaIFC))
 
         Next
         'Vertices = Seccionar os Vetores de Pontos {{1}}
@@ -554,8 +552,7 @@ Class Metodos
 
         Dim lstCartP As New List(Of String)
         For Each st As String In Coordenadas
-            Dim clsp As String = ifccartesianpoint({st.Split(",")(0), st.Split(",")(1), st.Split(",")(2)})
-            lstCartP.Add(clsp)
+            lstCartP.Add(ifccartesianpoint({st.Split(",")(0), st.Split(",")(1), st.Split(",")(2)}))
         Next
 
         IFC.Add(String.Format("#{0}=IFCPOLYLOOP(({1}));", ID_PolyLoop, String.Join(",", lstCartP)))
@@ -614,7 +611,7 @@ Class Metodos
     Private Sub ifcrelcontainedinspatialstructure(ListaProxys As List(Of String), IDConteudo As String)
         ' IFC2X3 requires the owner history here as on every other rooted entity.
         IFC.Add(String.Format("#{0}=IFCRELCONTAINEDINSPATIALSTRUCTURE('{1}',{4},'Physical model',$,({2}),{3});",
-                              ID + 1, rndString, String.Join(",", ListaProxy), IDConteudo, IDOwnerHistory))
+                              ID + 1, rndString, String.Join(",", ListaProxys), IDConteudo, IDOwnerHistory))
     End Sub
 
     Private Sub ifcRelDefinesByProperties(idProxy As String, idProp As String)
@@ -629,7 +626,7 @@ Class Metodos
         Dim ID_PropertySet As Integer = ID
         ' The IFCPROPERTYSINGLEVALUE entities get IDs after the set's own ID. Every set is named
         ' Main.NomeAbaPropriedades.
-        IFC.Add(String.Format("#{0}=IFCPROPERTYSET('{1}',{2},{3},$,({4}));", ID_PropertySet, rndString, IDOwnerHistory, ReadString(Main.NomeAbaPropriedades), String.Join(",", New List(Of String) From {ifcPropertySingleValue(Propriedades)})))
+        IFC.Add(String.Format("#{0}=IFCPROPERTYSET('{1}',{2},{3},$,({4}));", ID_PropertySet, rndString, IDOwnerHistory, ReadString(Main.NomeAbaPropriedades), ifcPropertySingleValue(Propriedades)))
 
         Return String.Format("#{0}", ID_PropertySet)
     End Function
@@ -663,13 +660,13 @@ Class Metodos
             Select Case ClasseProp.TipoPropriedade
                 Case Main.tiposUnidadesEnum.Massa
                     'masseSI = kg
-                    Propriedade = String.Format("'{0}',$,IFCMASSMEASURE({1}),$", nome, Convert.ToDecimal(CDbl(valor) / 1000).ToString("0.00000").ToString.Replace(",", "."))
+                    Propriedade = String.Format("'{0}',$,IFCMASSMEASURE({1}),$", nome, Convert.ToDecimal(CDbl(valor) / 1000).ToString("0.00000").Replace(",", "."))
                 Case Main.tiposUnidadesEnum.Volume
                     ' Volume is divided by 100^3, so 1000000 becomes 1.00000 cubic metres.
-                    Propriedade = String.Format("'{0}',$,IFCVOLUMEMEASURE({1}),$", nome, Convert.ToDecimal(CDbl(valor) / 100 ^ 3).ToString("0.00000").ToString.Replace(",", "."))
+                    Propriedade = String.Format("'{0}',$,IFCVOLUMEMEASURE({1}),$", nome, Convert.ToDecimal(CDbl(valor) / 100 ^ 3).ToString("0.00000").Replace(",", "."))
                 Case Main.tiposUnidadesEnum.Area
                     ' Area is divided by 100^2, so 20000 becomes 2.00000 square metres.
-                    Propriedade = String.Format("'{0}',$,IFCAREAMEASURE({1}),$", nome, Convert.ToDecimal(CDbl(valor) / 100 ^ 2).ToString("0.00000").ToString.Replace(",", "."))
+                    Propriedade = String.Format("'{0}',$,IFCAREAMEASURE({1}),$", nome, Convert.ToDecimal(CDbl(valor) / 100 ^ 2).ToString("0.00000").Replace(",", "."))
                 Case Main.tiposUnidadesEnum.Comprimento
                     Propriedade = String.Format("'{0}',$,IFCLENGTHMEASURE({1}),$", nome, Funcoes.convertStr(converterValorProp(nome, valor)))
                 Case Main.tiposUnidadesEnum.Texto
@@ -778,8 +775,7 @@ Class Metodos
         ' before the parent that reserved a smaller ID. Sorting on the number before "=" restores
         ' ascending ID order. For example, owner history #101 is added after person #102 and
         ' organization #103, and moves ahead of them here.
-        IFC = New List(Of String)(IFC.OrderBy(Function(x) Integer.Parse(Convert.ToInt32(DirectCast(x.Split("=")(0), String))
-                              )).ToList)
+        IFC = IFC.OrderBy(Function(x) Integer.Parse(x.Split("=")(0))).ToList
         For i = 0 To IFC.Count - 1
             IFC(i) = IFC(i).Insert(0, "#")
         Next
