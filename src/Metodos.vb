@@ -503,7 +503,7 @@ Class Metodos
         For i = 0 To Modelo3D.Coordenadas.Count - 1 Step 3
             ' Coordinates are kept as "x,y,z" text and split on commas again in ifcpolyloop, so
             ' each formatted value must not contain a comma of its own.
-            ListaCoordenadas.Add($"{FormatString2Double(Modelo3D.Coordenadas(i + 0) * 10)},{FormatString2Double(Modelo3D.Coordenadas(i + 1) * 10)},{FormatString2Double(Modelo3D.Coordenadas(i + 2) * 10)}")
+            ListaCoordenadas.Add($"{FormatDouble2String(Modelo3D.Coordenadas(i + 0) * 10)},{FormatDouble2String(Modelo3D.Coordenadas(i + 1) * 10)},{FormatDouble2String(Modelo3D.Coordenadas(i + 2) * 10)}")
         Next
 
         For i = 0 To Modelo3D.Indices.Count - 1 Step 3
@@ -649,12 +649,12 @@ Class Metodos
         Dim nome As String = Nothing
 
         Try
-            nome = ConvertHexToChars(ClasseProp.PropriedadeDefaut)
-            Dim valor As String = ConvertHexToChars(ClasseProp.Valor)
+            nome = ConvertCharsToHex(ClasseProp.PropriedadeDefaut)
+            Dim valor As String = ConvertCharsToHex(ClasseProp.Valor)
 
             ' A renamed property keeps its value but is written under PropriedadeAlterada.
             If Not ClasseProp.PropriedadeDefaut = ClasseProp.PropriedadeAlterada Then
-                nome = ConvertHexToChars(ClasseProp.PropriedadeAlterada)
+                nome = ConvertCharsToHex(ClasseProp.PropriedadeAlterada)
             End If
 
             Select Case ClasseProp.TipoPropriedade
@@ -677,7 +677,7 @@ Class Metodos
                     Propriedade = String.Format("'{0}',$,IFCLABEL('{1}'),$", nome, valor)
             End Select
         Catch ex As Exception
-            ' A value that fails decoding or conversion, such as a non-numeric value under Massa,
+            ' A value that fails encoding or conversion, such as a non-numeric value under Massa,
             ' is written without a value.
             Propriedade = String.Format("'{0}',$,$,$", nome)
         End Try
@@ -790,9 +790,9 @@ Class Metodos
 
     Private Function ReadString(value As String) As String
         ' In VB, Nothing also compares equal to "", so both give an empty quoted string. Any other
-        ' value is hex-decoded before quoting.
+        ' value has its quotes and non-ASCII characters written as hex escapes before quoting.
         If value = "" Then Return "''"
-        Return String.Format("'{0}'", ConvertHexToChars(value))
+        Return String.Format("'{0}'", ConvertCharsToHex(value))
     End Function
 
     Private Function ProcessoCancelado() As Boolean

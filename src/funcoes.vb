@@ -110,14 +110,14 @@ Module Funcoes
         Return ReturnValue
     End Function
 
-    Public Function FormatString2Double(doubleValue As Double)
+    Public Function FormatDouble2String(doubleValue As Double)
         ' Four decimals with a dot separator, so 1.5 gives "1.5000". NaN or infinity makes
         ' Convert.ToDecimal throw OverflowException.
         Dim stringvalue As String = Convert.ToDecimal(doubleValue).ToString("0.0000").Replace(",", ".")
         Return stringvalue
     End Function
 
-    Public Function ConvertHexToChars(input As String) As String
+    Public Function ConvertCharsToHex(input As String) As String
 
         Dim outputBuilder As System.Text.StringBuilder = New System.Text.StringBuilder()
 

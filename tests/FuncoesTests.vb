@@ -11,8 +11,8 @@ Public Class FuncoesTests
         Assert.Equal({"12.0", "3.5", "0"}, {Funcoes.convertStr("12"), Funcoes.convertStr("3,5"), Funcoes.convertStr(Nothing)})
         Assert.Equal("25", Funcoes.converterValorProp("Flat Pattern Width", "2.5"))
         Assert.Throws(Of InvalidCastException)(Function() Funcoes.converterValorProp("Length", "abc"))
-        Assert.Equal("1.5000", CStr(Funcoes.FormatString2Double(1.5)))
-        Assert.Equal("d\X\27a\X\E7o \X\22", Funcoes.ConvertHexToChars("d'aço """))
+        Assert.Equal("1.5000", CStr(Funcoes.FormatDouble2String(1.5)))
+        Assert.Equal("d\X\27a\X\E7o \X\22", Funcoes.ConvertCharsToHex("d'aço """))
     End Sub
 
     <Fact>
