@@ -52,7 +52,6 @@ Public Class Main
         TotalOcc = 0
         ProcessoGeral = Processo
         C_InfoExportIFC = ClasseInfo
-        ClassePropriedadeModelos = ClasseProp
 
         ' These options are shared module state, so the most recent constructor call decides them
         ' for all code that reads them.
@@ -92,16 +91,11 @@ Public Class Main
 
         Dim massaGeral As Double = ActiveAssembly.ComponentDefinition.MassProperties.Mass
         Dim ListaPropriedades As List(Of PropriedadeArquivos.Class_PropOcorrencia) = CriarListaProp(ActiveAssembly.AllReferencedDocuments)
-        Dim DateStart As DateTime = Now
-
 
         Dim ModeloPrincipal As New InfoModelo3d.ClasseOcorrencia
         ModeloPrincipal.DisplayName = ActiveAssembly.DisplayName
 
         NovaEstrutura(ActiveAssembly.ComponentDefinition.Occurrences, ModeloPrincipal)
-
-        Dim DateEnd As DateTime = Now
-        Dim timeCalc As TimeSpan = (DateEnd - DateStart)
 
         ' After a cancel, ArquivoIFC stays an empty list and Relatorio stays Nothing, so callers
         ' must check both.
@@ -230,20 +224,16 @@ proximo:
             If C_InfoExportIFC.UCSName <> "" Then
                 Dim asm As Inventor.AssemblyDocument = ThisApplication.ActiveDocument
 
-                Dim oOccurrence As Inventor.ComponentOccurrence = occ
                 ' The coordinate system is looked up on the application's active document. That
                 ' document must be an assembly that holds this name, or the read fails and returns
                 ' Nothing.
                 Dim oUCS As Inventor.UserCoordinateSystem = asm.ComponentDefinition.UserCoordinateSystems(C_InfoExportIFC.UCSName)
 
-                Dim oOccMatrix As Inventor.Matrix = oOccurrence.Transformation
                 Dim oEntityMatrix As Inventor.Matrix = oUCS.Transformation
 
-                Dim oMatrix As Inventor.Matrix = ThisApplication.TransientGeometry.CreateMatrix
-                oMatrix = oOccMatrix
+                Dim oMatrix As Inventor.Matrix = occ.Transformation
                 oMatrix.TransformBy(oEntityMatrix)
 
-                Dim oTrans As Inventor.Vector = oMatrix.Translation
                 Dim oPoint As Inventor.Point = ThisApplication.TransientGeometry.CreatePoint(0, 0, 0)
                 ' Transforming the point (0,0,0) gives the translation of the combined matrix,
                 ' which becomes the stored origin.
@@ -296,7 +286,6 @@ proximo:
     Private Function GetMaterialModel(ByVal Ocorrencia As Inventor.ComponentOccurrence) As InfoModelo3d.MaterialModelo3D
         Try
             Dim material As InfoModelo3d.MaterialModelo3D
-            Dim espessura As String
 
             ' Assemblies get no material and no report entry. Only part documents are inspected.
             If Ocorrencia.DefinitionDocumentType <> Inventor.DocumentTypeEnum.kPartDocumentObject Then Return Nothing
@@ -364,10 +353,10 @@ proximo:
                 Dim oasset As Inventor.Asset = Nothing
 
                 Dim pai As Inventor.ComponentOccurrence = Ocorrencia.ParentOccurrence
-                ' The nearest ancestor whose appearance source matches the given enum value wins,
-                ' and its appearance overrides the occurrence's own.
+                ' The nearest ancestor with an override appearance wins, and its appearance
+                ' overrides the occurrence's own.
                 While pai IsNot Nothing
-                    If pai.AppearanceSourceType = CType(100609, Inventor.AppearanceSourceTypeEnum) Then
+                    If pai.AppearanceSourceType = Inventor.AppearanceSourceTypeEnum.kOverrideAppearance Then
                         oasset = pai.Appearance
                         Exit While
                     End If

@@ -62,10 +62,6 @@ Public Class Application
 End Class
 
 Public Class TransientGeometry
-    Public Function CreateMatrix() As Matrix
-        Return New Matrix
-    End Function
-
     Public Function CreatePoint(X As Double, Y As Double, Z As Double) As Point
         Return New Point(X, Y, Z)
     End Function
@@ -168,12 +164,6 @@ Public Class Matrix
         YAxis = Column(1)
         ZAxis = Column(2)
     End Sub
-
-    Public ReadOnly Property Translation As Vector
-        Get
-            Return Column(3)
-        End Get
-    End Property
 
     Private Function Column(j As Integer) As Vector
         Return New Vector(M(0, j), M(1, j), M(2, j))
