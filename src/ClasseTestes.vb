@@ -5,7 +5,6 @@ Imports Inventor
 Public Class ClasseTestes
 
     Public Sub New(asmDoc As AssemblyDocument)
-        Dim asmCompDef As AssemblyComponentDefinition = asmDoc.ComponentDefinition
     End Sub
 
     Public Class ClassOcc

@@ -10,17 +10,14 @@ Class ModuloFaces
     Public Sub New(ByVal InvApp As Inventor.Application)
         ThisApplication = InvApp
         ' The active document must be an assembly for this assignment to succeed.
-        Dim oPartDoc As Inventor.AssemblyDocument = ThisApplication.ActiveDocument
-        Dim oDefinition As Inventor.AssemblyComponentDefinition
+        Dim oAsmDoc As Inventor.AssemblyDocument = ThisApplication.ActiveDocument
         Dim oComponent As Inventor.ComponentOccurrence
 
 
         ' Inventor collections are 1-based, so this is the first top-level occurrence only.
-        oComponent = oPartDoc.ComponentDefinition.Occurrences.Item(1)
+        oComponent = oAsmDoc.ComponentDefinition.Occurrences.Item(1)
 
         If oComponent.DefinitionDocumentType = Inventor.DocumentTypeEnum.kAssemblyDocumentObject Then
-
-            oDefinition = oComponent.Definition
 
             '//Get all the proxies in the sub-assemblies
             For Each oProxy As Object In GetProxies(oComponent)
