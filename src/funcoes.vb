@@ -12,7 +12,7 @@ Module Funcoes
         newCor.G = convertRGB(80)
         newCor.B = convertRGB(80)
         Dim OpaqueColor = Nothing
-        Dim Opacidade As Double = 0
+        Dim Transparencia As Double = 0
 
         Try
 
@@ -29,22 +29,22 @@ Module Funcoes
                     Case "Color"
                         If OpaqueColor Is Nothing Then OpaqueColor = oAppearance(oAppearance(i).Name).value
                     Case "Transparency"
-                        ' The Transparency value is stored unchanged in Opacidade.
-                        Opacidade = oAppearance(oAppearance(i).Name).value
+                        ' The Transparency value is stored unchanged in the colour's Opacidade.
+                        Transparencia = oAppearance(oAppearance(i).Name).value
                     Case Else
                 End Select
             Next
 
             newCor.NomeCor = oAppearance.DisplayName
             ' If neither colour parameter was found, OpaqueColor is Nothing and this throws. That
-            ' leads to grey 120 with the opacity read so far.
+            ' leads to grey 120 with the transparency read so far.
             newCor.R = convertRGB(OpaqueColor.Red)
             newCor.G = convertRGB(OpaqueColor.Green)
             newCor.B = convertRGB(OpaqueColor.Blue)
-            newCor.Opacidade = Opacidade
+            newCor.Opacidade = Transparencia
 
         Catch ex As Exception
-            newCor.Opacidade = Opacidade
+            newCor.Opacidade = Transparencia
             newCor.R = convertRGB(120)
             newCor.G = convertRGB(120)
             newCor.B = convertRGB(120)
